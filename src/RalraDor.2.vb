@@ -262,6 +262,9 @@ Partial Public Class RalraDor
     'This is where the configuration data is loaded, so threshold values and options are
     'set here.
 
+    ' The status page's delivery settings, read by DrawDataGrid and used by WriteWebMonitor.
+    Private UploadMethod, CompleteFileName, FtpURI, FtpServer, FtpPort, FtpUserName, FtpPassword As String
+
     Public Sub DrawDataGrid()
         Try
             OutputErr("DrawDataGrid Subroutine Begin")
@@ -280,9 +283,9 @@ Partial Public Class RalraDor
             LatencyAlertEmailResetBody = ""
             SendMailInfo(4) = ""
             Dim ElementValue As String
-            Dim FtpURI As String = ""
-            Dim CompleteFileName As String = ""
-            Dim UploadMethod As String = ""
+            FtpURI = ""
+            CompleteFileName = ""
+            UploadMethod = ""
 
             'First declare the xml reader and then begin reading.
             ElementValue = ""
@@ -290,7 +293,7 @@ Partial Public Class RalraDor
             ' Indices follow the PingTable column order: 0 Name, 1 Address, 2 IP, 3 Curr, 4 Avg, 5
             ' Min, 6 Max, 7 Sent, 8 Reply, 9 Lost. Indices 0 and 3 are never hidden. The array
             ' needs at least 10 entries.
-            For a = 0 To WebMonitorColumns.Length - 1
+            For a = 0 To WebMonitorColumns.Count - 1
                 WebMonitorColumns(a) = True
             Next
             ' The base width and the count of 2 cover the Name and Curr columns. Example: with all
@@ -458,6 +461,14 @@ Partial Public Class RalraDor
                         FtpURI = MachinesXMLreader.ReadString
                     ElseIf Elementname = "webmonitoruploadmethod" Then
                         UploadMethod = MachinesXMLreader.ReadString
+                    ElseIf Elementname = "webmonitorftpserver" Then
+                        FtpServer = MachinesXMLreader.ReadString
+                    ElseIf Elementname = "webmonitorftpport" Then
+                        FtpPort = MachinesXMLreader.ReadString
+                    ElseIf Elementname = "webmonitorftpusername" Then
+                        FtpUserName = Decrypt(MachinesXMLreader.ReadString)
+                    ElseIf Elementname = "webmonitorftppassword" Then
+                        FtpPassword = Decrypt(MachinesXMLreader.ReadString)
                     ElseIf Elementname = "graphtype" Then
                         GraphType = MachinesXMLreader.ReadString
                     ElseIf Elementname = "graphlinethickness" Then

@@ -37,12 +37,12 @@ Partial Public Class RalraDor
     ''' <summary>
     ''' VB array bounds are upper limits, so these hold indexes 0 to 1000, 1001 slots each.
     ''' </summary>
-    Public MachineListRoundTrip(1000) As Int32
-    Public MachineListAddress(1000) As String
+    Public MachineListRoundTrip As New List(Of Int32)(New Int32(1000) {})
+    Public MachineListAddress As New List(Of String)(New String(1000) {})
     ''' <summary>
     ''' Indexes 0 to 15, 16 slots.
     ''' </summary>
-    Public SendMailInfo(15) As String
+    Public SendMailInfo As New List(Of String)(New String(15) {})
     Public oOutputThread, webmonitorExporterThread As Thread
     Private PingInterval As Integer
     Private OfflineAlertEmail, OnlineAlertEmail, LatencyAlertEmail, LatencyAlertOKEmail, LossAlertEmail, LossAlertOKEmail As Boolean
@@ -132,7 +132,7 @@ Partial Public Class RalraDor
     ''' Paths are built from BaseDirectory rather than the working directory, so files stay beside
     ''' the executable whatever directory the service starts in.
     ''' </summary>
-    Private MachinesXMLpath As String = AppDomain.CurrentDomain.BaseDirectory & "machines.xml"
+    Private MachinesXMLpath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "machines.xml")
     Private SettingsLastRefreshed As DateTime
 
     Public Sub New()
@@ -141,15 +141,17 @@ Partial Public Class RalraDor
 
     ''' <summary>
     ''' Writes nothing unless Devmode is True. The file is opened, appended to and closed on every
-    ''' call, so no handle is kept between messages.
+    ''' call, so no handle is kept between messages; the worker threads take turns.
     ''' </summary>
     Private Sub OutputErr(ByVal ErrString As String)
         If Devmode Then
-            Dim errWriter As StreamWriter = File.AppendText(AppDomain.CurrentDomain.BaseDirectory & "LLPMServiceErrLog.txt")
-            errWriter.WriteLine(Now.ToString & " " & ErrString)
-            errWriter.Flush()
-            errWriter.Close()
-            errWriter = Nothing
+            SyncLock GetType(RalraDor)
+                Dim errWriter As StreamWriter = File.AppendText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "LLPMServiceErrLog.txt"))
+                errWriter.WriteLine(Now.ToString & " " & ErrString)
+                errWriter.Flush()
+                errWriter.Close()
+                errWriter = Nothing
+            End SyncLock
         End If
     End Sub
     Private Sub InitializeComponents()
@@ -181,6 +183,7 @@ Partial Public Class RalraDor
     ''' service control manager.
     ''' </summary>
     Protected Overrides Sub OnStart(ByVal args() As String)
+        AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf MyHandler
         Me.Timer1.Enabled = True
     End Sub
 
@@ -245,14 +248,14 @@ Partial Public Class RalraDor
         Try
             ' Opening without append truncates the error log, so each init starts a fresh file;
             ' the empty file is created even when Devmode is False.
-            Dim sw As TextWriter = New StreamWriter(AppDomain.CurrentDomain.BaseDirectory & "LLPMServiceErrLog.txt")
+            Dim sw As TextWriter = New StreamWriter(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "LLPMServiceErrLog.txt"))
             sw.Close()
             OutputErr("Init Subroutine Begin")
 
             ' PingTimer is created before CheckLicense, which starts or stops it depending on the
             ' licence status.
             PingTimer = New Timers.Timer
-            WebMonitorInternalFilePath = AppDomain.CurrentDomain.BaseDirectory & "ping.htm"
+            WebMonitorInternalFilePath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ping.htm")
 
             'initialize datatables
             NameCol.DataType = System.Type.GetType("System.String")
@@ -383,20 +386,20 @@ Partial Public Class RalraDor
     Public Sub UpdateUpdater()
         killProcess("Zenbenex Ping Monitor Update.exe")
         OutputErr("Checking to see if there is a Zenbenex Ping Monitor Update.exe.new")
-        If File.Exists(AppDomain.CurrentDomain.BaseDirectory & "Zenbenex Ping Monitor Update.exe.new") Then
+        If File.Exists(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Zenbenex Ping Monitor Update.exe.new")) Then
             OutputErr("Zenbenex Ping Monitor Update.exe.new Exists. Checking to see if there is a Zenbenex Ping Monitor Update.exe to replace")
 
-            If File.Exists(AppDomain.CurrentDomain.BaseDirectory & "Zenbenex Ping Monitor Update.exe") Then
+            If File.Exists(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Zenbenex Ping Monitor Update.exe")) Then
                 OutputErr("Zenbenex Ping Monitor Update.exe Exists. Trying to delete it")
                 ' The old file is deleted before the move because File.Move throws when the
                 ' destination already exists.
-                File.Delete(AppDomain.CurrentDomain.BaseDirectory & "Zenbenex Ping Monitor Update.exe")
+                File.Delete(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Zenbenex Ping Monitor Update.exe"))
                 OutputErr("Zenbenex Ping Monitor Update.exe Deleted")
             End If
             OutputErr("Moving Zenbenex Ping Monitor Update.exe.new to Zenbenex Ping Monitor Update.exe ")
 
 
-            File.Move(AppDomain.CurrentDomain.BaseDirectory & "Zenbenex Ping Monitor Update.exe.new", AppDomain.CurrentDomain.BaseDirectory & "Zenbenex Ping Monitor Update.exe")
+            File.Move(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Zenbenex Ping Monitor Update.exe.new"), Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Zenbenex Ping Monitor Update.exe"))
             OutputErr("Zenbenex Ping Monitor Update.exe move completed ")
         End If
     End Sub
@@ -447,7 +450,7 @@ Partial Public Class RalraDor
     Private GraphMachineMovingAverage As Boolean
     Private GraphDeviationAverage As Boolean
     Private GraphDeviationMovingAverage As Boolean
-    Private WebMonitorColumns(20) As Boolean
+    Private WebMonitorColumns As New List(Of Boolean)(New Boolean(20) {})
     Private WebMonitorWidth As Integer
     Private WebMonitorColumnCount As Integer
     Public VersionCurrent As String
@@ -515,7 +518,7 @@ Partial Public Class RalraDor
             Dim myProcess As New Process()
 
             OutputErr("Installing update from version " + LLProductVersion + " to " + VersionAvailable)
-            myProcess.StartInfo.FileName = AppDomain.CurrentDomain.BaseDirectory + "Zenbenex Ping Monitor Update.exe"
+            myProcess.StartInfo.FileName = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Zenbenex Ping Monitor Update.exe")
             ' The updater receives two arguments: the available version, then the word service.
             myProcess.StartInfo.Arguments = VersionAvailable + " service"
             ' UseShellExecute must be False for CreateNoWindow to take effect.
