@@ -1,0 +1,109 @@
+Imports System.IO
+Imports System.Threading
+Imports System.Xml
+Imports Xunit
+
+Public Class StartTests
+
+    <Fact>
+    Public Sub StartLoadsEveryDeviceAlertMailAccountAndColourOfTheShippedFile()
+        Dim service = Start(Shipped())
+
+        Assert.NotEmpty(LogEntries("It is running"))
+        Dim saved As New XmlDocument
+        saved.Load(MachinesPath)
+        Assert.Equal("4.8.0", saved.SelectSingleNode("/clients/machinesversion").InnerText)
+        Assert.Contains("Init Subroutine Complete", File.ReadAllText(ErrLogPath))
+
+        Dim names = From row In service.PingTable.Rows.Cast(Of DataRow)() Skip 1 Select CStr(row("Name"))
+        Assert.Equal({"Primary Heartbeat", "Secondary Heartbeat", "Local Device"}, names.ToArray())
+        Assert.Equal("127.0.0.2", Row(service, "Local Device")("IP"))
+        Dim alerts = From row In service.AlertTable.Rows.Cast(Of DataRow)() Skip 1 Where CStr(row("Name")) = "Local Device" Select CStr(row("Type")) & "/" & CStr(row("Action"))
+        Assert.Equal({"offline/visual", "offline/log", "offline/email", "latency/visual", "latency/log", "latency/email",
+                      "packetloss/visual", "packetloss/log", "packetloss/email"}, alerts.ToArray())
+        Assert.Equal(2, service.EmailTable.Rows.Count)
+        Assert.Equal("127.0.0.1", service.EmailTable.Rows(1)("EmailServer"))
+        Assert.Equal("2525", service.EmailTable.Rows(1)("EmailSMTPPort"))
+        Dim colours = From row In service.ColorTable.Rows.Cast(Of DataRow)() Select CStr(row("Name"))
+        Assert.Equal(23, colours.Distinct().Count())
+        Assert.Equal(Drawing.Color.FromArgb(255, 165, 0).ToArgb(), service.GetColor("latency2row").ToArgb())
+    End Sub
+
+    <Fact>
+    Public Sub UpgradeBringsAnUnversionedFileToTheCurrentFormat()
+        Dim old As New XmlDocument
+        old.LoadXml("<clients>" &
+            "<client><name>Old Box</name><address>127.0.0.1</address><offlinealertsoundlimit>60</offlinealertsoundlimit><offlinealertemaillimit>300</offlinealertemaillimit>" &
+            "<latencyalertsoundthreshold>150</latencyalertsoundthreshold><latencyalertsoundresetthreshold>140</latencyalertsoundresetthreshold><latencyalertsoundlimit>10</latencyalertsoundlimit>" &
+            "<latencyalertemailthreshold>200</latencyalertemailthreshold><latencyalertemailresetthreshold>190</latencyalertemailresetthreshold><latencyalertemaillimit>60</latencyalertemaillimit></client>" &
+            "<emailserver>127.0.0.1</emailserver><emailfrom>from@localhost</emailfrom><emailto>to@localhost</emailto><emailpassword>secret</emailpassword><emailsmtpport>2525</emailsmtpport>" &
+            "<offlineemailsubject>%name% is offline</offlineemailsubject></clients>")
+        old.Save(MachinesPath)
+        Dim service As New RalraDor
+        CType(Member(service, "Timer1"), Timers.Timer).Enabled = False
+
+        service.UpgradeXML(MachinesPath)
+
+        Dim upgraded As New XmlDocument
+        upgraded.Load(MachinesPath)
+        Assert.Equal("4.8.0", upgraded.SelectSingleNode("/clients/machinesversion").InnerText)
+        Dim clients = From node As XmlNode In upgraded.SelectNodes("/clients/client/name") Select node.InnerText
+        Assert.Equal({"Primary Heartbeat", "Secondary Heartbeat", "Old Box"}, clients.ToArray())
+        Assert.Equal(9, upgraded.SelectNodes("/clients/client[name='Old Box']/alert").Count)
+        Assert.Equal("300", upgraded.SelectSingleNode("/clients/client[name='Old Box']/alert[alerttype='offline' and alertaction='email']/alertthreshold").InnerText)
+        Assert.Equal("127.0.0.1", upgraded.SelectSingleNode("/clients/client/alert[alertaction='email']/alertemailname").InnerText)
+        Assert.NotNull(upgraded.SelectSingleNode("/clients/color[colorname='latency1row']"))
+        Assert.NotNull(upgraded.SelectSingleNode("/clients/color[colorname='graphcolor2']"))
+        Assert.Null(upgraded.SelectSingleNode("/clients/emailserver"))
+        Assert.Equal("to@localhost", upgraded.SelectSingleNode("/clients/email/emailto").InnerText)
+        Assert.Equal("secret", service.Decrypt(upgraded.SelectSingleNode("/clients/email/emailpassword").InnerText))
+        Assert.Equal("%name% is offline", service.Decrypt(upgraded.SelectSingleNode("/clients/offlineemailsubject").InnerText))
+        Assert.Equal("file", upgraded.SelectSingleNode("/clients/webmonitoruploadmethod").InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub UpdateIPsFillsMissingAddresses()
+        Dim service = Start(WithClients(Heartbeats(), Client("Blank Box", "127.0.0.1"), Client("Null Box", "127.0.0.1")))
+        Row(service, "Blank Box")("IP") = ""
+        Row(service, "Null Box")("IP") = DBNull.Value
+
+        service.UpdateIPs()
+
+        Assert.True(WaitFor(Function() Row(service, "Blank Box")("IP").Equals("127.0.0.1") AndAlso Row(service, "Null Box")("IP").Equals("127.0.0.1")))
+    End Sub
+
+    <Fact>
+    Public Sub RefusedLicenceStopsPingingAndInitGoesOn()
+        Dim service = Start(Shipped())
+
+        Assert.False(CType(Member(service, "PingTimer"), Timers.Timer).Enabled)
+        Assert.False(service.LicenseValid)
+        Assert.Equal(1, service.LicenseDateLimit.Year)
+        Dim errLog As String = File.ReadAllText(ErrLogPath)
+        Assert.Contains("Your license has been revoked.", errLog)
+        Assert.True(WaitFor(Function() File.ReadAllText(ErrLogPath).Contains("1 status:refused")))
+        Assert.Contains("Init Subroutine Complete", errLog)
+    End Sub
+
+    <Fact>
+    Public Sub WithoutDevModeTheErrorLogStaysEmpty()
+        Dim doc = Shipped()
+        SetSetting(doc, "devmode", "false")
+        Start(doc)
+
+        Assert.Equal("", File.ReadAllText(ErrLogPath))
+    End Sub
+
+    <Fact>
+    Public Sub StartSwapsTheNewUpdaterIntoPlace()
+        Dim updater As String = Path.Combine(Folder, "Zenbenex Ping Monitor Update.exe")
+        File.WriteAllText(updater, "old")
+        File.WriteAllText(updater & ".new", "new")
+
+        Start(Shipped())
+
+        Assert.Equal("new", File.ReadAllText(updater))
+        Assert.False(File.Exists(updater & ".new"))
+    End Sub
+
+End Class
