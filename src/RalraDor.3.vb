@@ -593,6 +593,7 @@ Partial Public Class RalraDor
                                 If PingTableRowAlert.Item("Tripped") = True And pLoss <= PingTableRowAlert.Item("ResetThreshold") And PingTableRowAlert.Item("Action") = "email" Then
                                     If LossAlertOKEmail Then
                                         'send alert that loss over has gone below Loss limit
+                                        SetMailInfo(CStr(PingTableRowAlert.Item("EmailName")))
                                         SendMailInfo.Item(6) = ParseString(LossAlertEmailResetSubject, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, Str(PingTableRowAlert.Item("ResetThreshold")) & "%", "", Str(Math.Round(pLoss, 2)) & "%")
                                         SendMailInfo.Item(7) = ParseString(LossAlertEmailResetBody, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, Str(PingTableRowAlert.Item("ResetThreshold")) & "%", "", Str(Math.Round(pLoss, 2)) & "%")
                                         oOutputThread = New System.Threading.Thread(New ThreadStart(AddressOf SendMail))
