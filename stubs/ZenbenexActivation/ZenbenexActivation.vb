@@ -9,9 +9,6 @@ Public Class ZenbenexActivation
     ''' </summary>
     Public Function checkLicense(ByVal productNumber As String, ByVal productVersion As String) As String()
         Dim LicenseArray(20) As String
-        For i As Integer = 0 To LicenseArray.Length - 1
-            LicenseArray(i) = ""
-        Next
         LicenseArray(1) = "invalid"
         LicenseArray(7) = "checkLicense"
         LicenseArray(9) = Now.ToString("s")
@@ -32,9 +29,6 @@ Public Class ZenbenexActivation
     ''' </summary>
     Public Function CheckForUpdate(ByVal productNumber As String, ByVal productVersion As String, ByVal versionLimit As String) As String()
         Dim UpdateArray(20) As String
-        For i As Integer = 0 To UpdateArray.Length - 1
-            UpdateArray(i) = ""
-        Next
         UpdateArray(1) = "refused"
         UpdateArray(2) = "CheckForUpdate"
         UpdateArray(3) = "No update for product " & productNumber & " version " & productVersion & ": the licence is not valid."
