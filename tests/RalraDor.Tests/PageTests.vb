@@ -75,4 +75,17 @@ Public Class PageTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub DeliveryThatFailsGoesToTheErrorLog()
+        Dim doc = WithClients(Heartbeats(), Client("Up Box", "127.0.0.1"))
+        SetSetting(doc, "webmonitorinterval", "0")
+        SetSetting(doc, "webmonitoruploadmethod", "ftp")
+        SetSetting(doc, "webmonitorftpport", FreePort().ToString)
+        Dim service = Start(doc)
+
+        Tick(service)
+
+        Assert.True(WaitFor(Function() File.ReadAllText(ErrLogPath).Contains("WriteWebMonitor Subroutine Error")))
+    End Sub
+
 End Class

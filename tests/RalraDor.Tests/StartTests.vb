@@ -31,21 +31,12 @@ Public Class StartTests
 
     <Fact>
     Public Sub UpgradeBringsAnUnversionedFileToTheCurrentFormat()
-        Dim old As New XmlDocument
-        old.LoadXml("<clients>" &
+        Dim upgraded = Upgrade("<clients>" &
             "<client><name>Old Box</name><address>127.0.0.1</address><offlinealertsoundlimit>60</offlinealertsoundlimit><offlinealertemaillimit>300</offlinealertemaillimit>" &
             "<latencyalertsoundthreshold>150</latencyalertsoundthreshold><latencyalertsoundresetthreshold>140</latencyalertsoundresetthreshold><latencyalertsoundlimit>10</latencyalertsoundlimit>" &
             "<latencyalertemailthreshold>200</latencyalertemailthreshold><latencyalertemailresetthreshold>190</latencyalertemailresetthreshold><latencyalertemaillimit>60</latencyalertemaillimit></client>" &
             "<emailserver>127.0.0.1</emailserver><emailfrom>from@localhost</emailfrom><emailto>to@localhost</emailto><emailpassword>secret</emailpassword><emailsmtpport>2525</emailsmtpport>" &
             "<offlineemailsubject>%name% is offline</offlineemailsubject></clients>")
-        old.Save(MachinesPath)
-        Dim service As New RalraDor
-        CType(Member(service, "Timer1"), Timers.Timer).Enabled = False
-
-        service.UpgradeXML(MachinesPath)
-
-        Dim upgraded As New XmlDocument
-        upgraded.Load(MachinesPath)
         Assert.Equal("4.8.0", upgraded.SelectSingleNode("/clients/machinesversion").InnerText)
         Dim clients = From node As XmlNode In upgraded.SelectNodes("/clients/client/name") Select node.InnerText
         Assert.Equal({"Primary Heartbeat", "Secondary Heartbeat", "Old Box"}, clients.ToArray())
@@ -56,9 +47,45 @@ Public Class StartTests
         Assert.NotNull(upgraded.SelectSingleNode("/clients/color[colorname='graphcolor2']"))
         Assert.Null(upgraded.SelectSingleNode("/clients/emailserver"))
         Assert.Equal("to@localhost", upgraded.SelectSingleNode("/clients/email/emailto").InnerText)
-        Assert.Equal("secret", service.Decrypt(upgraded.SelectSingleNode("/clients/email/emailpassword").InnerText))
-        Assert.Equal("%name% is offline", service.Decrypt(upgraded.SelectSingleNode("/clients/offlineemailsubject").InnerText))
+        Assert.Equal("secret", Base64Text(upgraded.SelectSingleNode("/clients/email/emailpassword")))
+        Assert.Equal("%name% is offline", Base64Text(upgraded.SelectSingleNode("/clients/offlineemailsubject")))
         Assert.Equal("file", upgraded.SelectSingleNode("/clients/webmonitoruploadmethod").InnerText)
+    End Sub
+
+    Private Shared Function Base64Text(ByVal node As XmlNode) As String
+        Return Text.Encoding.UTF8.GetString(Convert.FromBase64String(node.InnerText))
+    End Function
+
+    Private Shared Function Upgrade(ByVal xml As String) As XmlDocument
+        File.WriteAllText(MachinesPath, xml)
+        Dim service As New RalraDor
+        CType(Member(service, "Timer1"), Timers.Timer).Enabled = False
+        service.UpgradeXML(MachinesPath)
+        Upgrade = New XmlDocument
+        Upgrade.Load(MachinesPath)
+    End Function
+
+    <Fact>
+    Public Sub UpgradeOfAVersionedFileRunsOnlyTheStagesItLacks()
+        Dim oldClient As String = "<client><name>Old Box</name><address>127.0.0.1</address><offlinealertsoundlimit>60</offlinealertsoundlimit><offlinealertemaillimit>300</offlinealertemaillimit>" &
+            "<latencyalertsoundthreshold>150</latencyalertsoundthreshold><latencyalertsoundresetthreshold>140</latencyalertsoundresetthreshold><latencyalertsoundlimit>10</latencyalertsoundlimit>" &
+            "<latencyalertemailthreshold>200</latencyalertemailthreshold><latencyalertemailresetthreshold>190</latencyalertemailresetthreshold><latencyalertemaillimit>60</latencyalertemaillimit>" &
+            "<lossalertsoundthreshold>5</lossalertsoundthreshold><lossalertsoundresetthreshold>3</lossalertsoundresetthreshold><lossalertsoundlimit>120</lossalertsoundlimit>" &
+            "<lossalertemailthreshold>10</lossalertemailthreshold><lossalertemailresetthreshold>8</lossalertemailresetthreshold><lossalertemaillimit>120</lossalertemaillimit></client>"
+        Dim oldMail As String = "<emailserver>127.0.0.1</emailserver><emailfrom>from@localhost</emailfrom><emailto>to@localhost</emailto><emailsmtpport>2525</emailsmtpport>"
+
+        Dim from35 = Upgrade("<clients><machinesversion>3.5.0</machinesversion>" & oldClient & oldMail & "</clients>")
+        Assert.Equal("4.8.0", from35.SelectSingleNode("/clients/machinesversion").InnerText)
+        Assert.Equal(1, from35.SelectNodes("/clients/client").Count)
+        Assert.Equal(9, from35.SelectNodes("/clients/client/alert").Count)
+        Assert.Equal("to@localhost", from35.SelectSingleNode("/clients/email/emailto").InnerText)
+        Assert.Null(from35.SelectSingleNode("/clients/color[colorname='graphcolor']"))
+
+        Dim from40 = Upgrade("<clients><machinesversion>4.0.0</machinesversion>" & oldClient & oldMail & "</clients>")
+        Assert.Equal("4.8.0", from40.SelectSingleNode("/clients/machinesversion").InnerText)
+        Assert.Equal(0, from40.SelectNodes("/clients/client/alert").Count)
+        Assert.Equal("127.0.0.1", from40.SelectSingleNode("/clients/emailserver").InnerText)
+        Assert.Equal("file", from40.SelectSingleNode("/clients/webmonitoruploadmethod").InnerText)
     End Sub
 
     <Fact>
