@@ -91,12 +91,16 @@ Public Class StartTests
     <Fact>
     Public Sub UpdateIPsFillsMissingAddresses()
         Dim service = Start(WithClients(Heartbeats(), Client("Blank Box", "127.0.0.1"), Client("Null Box", "127.0.0.1")))
+        ' Init's own lookup, then the one started here, run on oOutputThread; no tick runs beside them.
+        service.oOutputThread.Join()
         Row(service, "Blank Box")("IP") = ""
         Row(service, "Null Box")("IP") = DBNull.Value
 
         service.UpdateIPs()
+        service.oOutputThread.Join()
 
-        Assert.True(WaitFor(Function() Row(service, "Blank Box")("IP").Equals("127.0.0.1") AndAlso Row(service, "Null Box")("IP").Equals("127.0.0.1")))
+        Assert.Equal("127.0.0.1", Row(service, "Blank Box")("IP"))
+        Assert.Equal("127.0.0.1", Row(service, "Null Box")("IP"))
     End Sub
 
     <Fact>
