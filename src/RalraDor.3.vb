@@ -397,16 +397,17 @@ Partial Public Class RalraDor
                                     If OfflineAlertEmail Then
                                         SetMailInfo(CStr(PingTableRowAlert.Item("EmailName")))
                                         ' Item 6 is filled from the subject template and item 7
-                                        ' from the body template before the mail thread starts.
+                                        ' from the body template before the mail thread starts
+                                        ' with its own copy, which later alerts cannot change.
                                         SendMailInfo.Item(6) = ParseString(OfflineAlertEmailSubject, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, "", Str(PingTableRowAlert.Item("Threshold")) & " seconds", "")
                                         SendMailInfo.Item(7) = ParseString(OfflineAlertEmailBody, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, "", Str(PingTableRowAlert.Item("Threshold")) & " seconds", "")
-                                        oOutputThread = New System.Threading.Thread(New ThreadStart(AddressOf SendMail))
+                                        oOutputThread = New System.Threading.Thread(New ParameterizedThreadStart(AddressOf SendMail))
                                         Try
                                             With oOutputThread
                                                 .Name = Str(i) & "email"
                                                 .Priority = ThreadPriority.Highest
                                                 .IsBackground = True
-                                                .Start()
+                                                .Start(SendMailInfo.ToArray())
                                             End With
                                         Catch ex As Exception
                                         End Try
@@ -429,13 +430,13 @@ Partial Public Class RalraDor
                                         SetMailInfo(CStr(PingTableRowAlert.Item("EmailName")))
                                         SendMailInfo.Item(6) = ParseString(OnlineAlertEmailSubject, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, "", "", "")
                                         SendMailInfo.Item(7) = ParseString(OnlineAlertEmailBody, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, "", "", "")
-                                        oOutputThread = New System.Threading.Thread(New ThreadStart(AddressOf SendMail))
+                                        oOutputThread = New System.Threading.Thread(New ParameterizedThreadStart(AddressOf SendMail))
                                         Try
                                             With oOutputThread
                                                 .Name = Str(i) & "email"
                                                 .Priority = ThreadPriority.Highest
                                                 .IsBackground = True
-                                                .Start()
+                                                .Start(SendMailInfo.ToArray())
                                             End With
                                         Catch ex As Exception
                                         End Try
@@ -481,13 +482,13 @@ Partial Public Class RalraDor
                                         SetMailInfo(CStr(PingTableRowAlert.Item("EmailName")))
                                         SendMailInfo.Item(6) = ParseString(LatencyAlertEmailSubject, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, Str(PingTableRowAlert.Item("Threshold")) & "ms", Str(PingTableRowAlert.Item("Limit")), "")
                                         SendMailInfo.Item(7) = ParseString(LatencyAlertEmailBody, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, Str(PingTableRowAlert.Item("Threshold")) & "ms", Str(PingTableRowAlert.Item("Limit")), "")
-                                        oOutputThread = New System.Threading.Thread(New ThreadStart(AddressOf SendMail))
+                                        oOutputThread = New System.Threading.Thread(New ParameterizedThreadStart(AddressOf SendMail))
                                         Try
                                             With oOutputThread
                                                 .Name = Str(i) & "email"
                                                 .Priority = ThreadPriority.Highest
                                                 .IsBackground = True
-                                                .Start()
+                                                .Start(SendMailInfo.ToArray())
                                             End With
                                         Catch ex As Exception
                                         End Try
@@ -513,13 +514,13 @@ Partial Public Class RalraDor
                                         SetMailInfo(CStr(PingTableRowAlert.Item("EmailName")))
                                         SendMailInfo.Item(6) = ParseString(LatencyAlertEmailResetSubject, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, Str(PingTableRowAlert.Item("ResetThreshold")) & "ms", "", "")
                                         SendMailInfo.Item(7) = ParseString(LatencyAlertEmailResetBody, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, Str(PingTableRowAlert.Item("ResetThreshold")) & "ms", "", "")
-                                        oOutputThread = New System.Threading.Thread(New ThreadStart(AddressOf SendMail))
+                                        oOutputThread = New System.Threading.Thread(New ParameterizedThreadStart(AddressOf SendMail))
                                         Try
                                             With oOutputThread
                                                 .Name = Str(i) & "email"
                                                 .Priority = ThreadPriority.Highest
                                                 .IsBackground = True
-                                                .Start()
+                                                .Start(SendMailInfo.ToArray())
                                             End With
                                         Catch ex As Exception
                                         End Try
@@ -561,13 +562,13 @@ Partial Public Class RalraDor
                                         SetMailInfo(CStr(PingTableRowAlert.Item("EmailName")))
                                         SendMailInfo.Item(6) = ParseString(LossAlertEmailSubject, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, Str(PingTableRowAlert.Item("Threshold")) & "%", Str(PingTableRowAlert.Item("Limit")), Str(Math.Round(pLoss, 2)) & "%")
                                         SendMailInfo.Item(7) = ParseString(LossAlertEmailBody, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, Str(PingTableRowAlert.Item("Threshold")) & "%", Str(PingTableRowAlert.Item("Limit")), Str(Math.Round(pLoss, 2)) & "%")
-                                        oOutputThread = New System.Threading.Thread(New ThreadStart(AddressOf SendMail))
+                                        oOutputThread = New System.Threading.Thread(New ParameterizedThreadStart(AddressOf SendMail))
                                         Try
                                             With oOutputThread
                                                 .Name = Str(i) & "email"
                                                 .Priority = ThreadPriority.Highest
                                                 .IsBackground = True
-                                                .Start()
+                                                .Start(SendMailInfo.ToArray())
                                             End With
                                         Catch ex As Exception
                                         End Try
@@ -596,13 +597,13 @@ Partial Public Class RalraDor
                                         SetMailInfo(CStr(PingTableRowAlert.Item("EmailName")))
                                         SendMailInfo.Item(6) = ParseString(LossAlertEmailResetSubject, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, Str(PingTableRowAlert.Item("ResetThreshold")) & "%", "", Str(Math.Round(pLoss, 2)) & "%")
                                         SendMailInfo.Item(7) = ParseString(LossAlertEmailResetBody, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, Str(PingTableRowAlert.Item("ResetThreshold")) & "%", "", Str(Math.Round(pLoss, 2)) & "%")
-                                        oOutputThread = New System.Threading.Thread(New ThreadStart(AddressOf SendMail))
+                                        oOutputThread = New System.Threading.Thread(New ParameterizedThreadStart(AddressOf SendMail))
                                         Try
                                             With oOutputThread
                                                 .Name = Str(i) & "email"
                                                 .Priority = ThreadPriority.Highest
                                                 .IsBackground = True
-                                                .Start()
+                                                .Start(SendMailInfo.ToArray())
                                             End With
                                         Catch ex As Exception
                                         End Try

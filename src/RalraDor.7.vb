@@ -68,16 +68,16 @@ Partial Public Class RalraDor
     End Function
 
     ''' <summary>
-    ''' Runs on its own thread: sends subject SendMailInfo(6) and body SendMailInfo(7) from (0) to
-    ''' (1) through the SMTP server (2) on port (5), logging in with (3) and (4) when a user name is
-    ''' set.
+    ''' Runs on its own thread, given a copy of SendMailInfo: sends subject MailInfo(6) and body
+    ''' MailInfo(7) from (0) to (1) through the SMTP server (2) on port (5), logging in with (3) and
+    ''' (4) when a user name is set.
     ''' </summary>
-    Public Sub SendMail()
+    Public Sub SendMail(ByVal MailInfo As String())
         Try
-            Using Message As New MailMessage(SendMailInfo(0), SendMailInfo(1), SendMailInfo(6), SendMailInfo(7))
-                Using Client As New SmtpClient(SendMailInfo(2), CInt(SendMailInfo(5)))
-                    If SendMailInfo(3) <> "" Then
-                        Client.Credentials = New NetworkCredential(SendMailInfo(3), SendMailInfo(4))
+            Using Message As New MailMessage(MailInfo(0), MailInfo(1), MailInfo(6), MailInfo(7))
+                Using Client As New SmtpClient(MailInfo(2), CInt(MailInfo(5)))
+                    If MailInfo(3) <> "" Then
+                        Client.Credentials = New NetworkCredential(MailInfo(3), MailInfo(4))
                     End If
                     Client.Send(Message)
                 End Using

@@ -88,6 +88,31 @@ Public Class AlertTests
     End Sub
 
     <Fact>
+    Public Sub MailsOfOneTickAndTheirResetMailsGoThroughTheirOwnAlertsAccounts()
+        Dim port As Integer = FreePort()
+        Dim doc = WithClients(Heartbeats(), Client("Lossy Box", "offline.invalid", Alert("packetloss", "email", 10, "second"), Alert("packetloss", "email", 20, "local")))
+        SetSetting(doc, "averagingperiod", "2")
+        SetSetting(doc, "email/emailsmtpport", port.ToString)
+        Dim second As Xml.XmlNode = doc.SelectSingleNode("/clients/email").Clone()
+        second.SelectSingleNode("emailname").InnerText = "second"
+        second.SelectSingleNode("emailto").InnerText = "second@localhost"
+        doc.DocumentElement.AppendChild(second)
+        Using server As SimpleSmtpServer = SimpleSmtpServer.Start(port)
+            Dim service = Start(doc)
+
+            ' Two samples a window: lost, lost, then 50% loss trips both alerts, then 0% resets both.
+            Tick(service)
+            Row(service, "Lossy Box")("Address") = "127.0.0.1"
+            Tick(service, 3)
+
+            Assert.True(WaitFor(Function() server.ReceivedEmailCount = 4))
+            Dim mails = From mail In server.ReceivedEmail Order By mail.ToAddresses(0).Address, mail.Headers("Subject") Select mail.ToAddresses(0).Address & " " & mail.Headers("Subject")
+            Assert.Equal({"admin@localhost Lossy Box (127.0.0.1) loss  50% above  20%", "admin@localhost Lossy Box (127.0.0.1) loss below  0%",
+                          "second@localhost Lossy Box (127.0.0.1) loss  50% above  10%", "second@localhost Lossy Box (127.0.0.1) loss below  0%"}, mails.ToArray())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MailThatCannotBeSentGoesToTheErrorLog()
         Dim doc = WithClients(Heartbeats(), Client("Mail Box", "offline.invalid", Alert("offline", "email", 0, "local")))
         SetSetting(doc, "email/emailsmtpport", FreePort().ToString)
