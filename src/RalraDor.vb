@@ -384,24 +384,28 @@ Partial Public Class RalraDor
     ''' The running updater is killed first so its executable is not locked while it is replaced.
     ''' </summary>
     Public Sub UpdateUpdater()
-        killProcess("Zenbenex Ping Monitor Update.exe")
-        OutputErr("Checking to see if there is a Zenbenex Ping Monitor Update.exe.new")
-        If File.Exists(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Zenbenex Ping Monitor Update.exe.new")) Then
-            OutputErr("Zenbenex Ping Monitor Update.exe.new Exists. Checking to see if there is a Zenbenex Ping Monitor Update.exe to replace")
+        Try
+            killProcess("Zenbenex Ping Monitor Update.exe")
+            OutputErr("Checking to see if there is a Zenbenex Ping Monitor Update.exe.new")
+            If File.Exists(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Zenbenex Ping Monitor Update.exe.new")) Then
+                OutputErr("Zenbenex Ping Monitor Update.exe.new Exists. Checking to see if there is a Zenbenex Ping Monitor Update.exe to replace")
 
-            If File.Exists(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Zenbenex Ping Monitor Update.exe")) Then
-                OutputErr("Zenbenex Ping Monitor Update.exe Exists. Trying to delete it")
-                ' The old file is deleted before the move because File.Move throws when the
-                ' destination already exists.
-                File.Delete(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Zenbenex Ping Monitor Update.exe"))
-                OutputErr("Zenbenex Ping Monitor Update.exe Deleted")
+                If File.Exists(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Zenbenex Ping Monitor Update.exe")) Then
+                    OutputErr("Zenbenex Ping Monitor Update.exe Exists. Trying to delete it")
+                    ' The old file is deleted before the move because File.Move throws when the
+                    ' destination already exists.
+                    File.Delete(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Zenbenex Ping Monitor Update.exe"))
+                    OutputErr("Zenbenex Ping Monitor Update.exe Deleted")
+                End If
+                OutputErr("Moving Zenbenex Ping Monitor Update.exe.new to Zenbenex Ping Monitor Update.exe ")
+
+
+                File.Move(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Zenbenex Ping Monitor Update.exe.new"), Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Zenbenex Ping Monitor Update.exe"))
+                OutputErr("Zenbenex Ping Monitor Update.exe move completed ")
             End If
-            OutputErr("Moving Zenbenex Ping Monitor Update.exe.new to Zenbenex Ping Monitor Update.exe ")
-
-
-            File.Move(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Zenbenex Ping Monitor Update.exe.new"), Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Zenbenex Ping Monitor Update.exe"))
-            OutputErr("Zenbenex Ping Monitor Update.exe move completed ")
-        End If
+        Catch ex As Exception
+            OutputErr("UpdateUpdater Subroutine Error: " & ex.Message)
+        End Try
     End Sub
 
     Public LicenseDateLimit As DateTime

@@ -137,4 +137,23 @@ Public Class StartTests
         Assert.False(File.Exists(updater & ".new"))
     End Sub
 
+    <Fact>
+    Public Sub AnUpdaterSwapThatFailsIsLoggedAndStartGoesOn()
+        Dim updater As String = Path.Combine(Folder, "Zenbenex Ping Monitor Update.exe")
+        File.Delete(updater)
+        Directory.CreateDirectory(updater)
+        File.WriteAllText(updater & ".new", "new")
+        Try
+            Start(Shipped())
+
+            Dim errLog As String = File.ReadAllText(ErrLogPath)
+            Assert.Contains("UpdateUpdater Subroutine Error", errLog)
+            Assert.Contains("Your license has been revoked.", errLog)
+            Assert.Contains("Init Subroutine Complete", errLog)
+        Finally
+            Directory.Delete(updater)
+            File.Delete(updater & ".new")
+        End Try
+    End Sub
+
 End Class
