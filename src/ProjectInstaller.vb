@@ -136,7 +136,7 @@ Public Class ProjectInstaller
             ' must match aActions.
             pActions = Marshal.AllocHGlobal(Marshal.SizeOf(New SC_ACTION) * 3)
             CopyMemory(pActions, aActions, Marshal.SizeOf(New SC_ACTION) * 3)
-            udtFailureActions.lpsaActions = pActions.ToInt32()
+            udtFailureActions.lpsaActions = pActions
 
             bSuccess = ChangeServiceConfig2(hService, InfoLevel.SERVICE_CONFIG_FAILURE_ACTIONS, udtFailureActions)
 

@@ -53,7 +53,7 @@ Public Module Win32Api
         Public lpRebootMsg As String
         Public lpCommand As String
         Public cActions As Integer
-        Public lpsaActions As Integer
+        Public lpsaActions As IntPtr
     End Structure
 
     Public Declare Unicode Function OpenSCManager Lib "advapi32.dll" Alias "OpenSCManagerW" (ByVal lpMachineName As String, ByVal lpDatabaseName As String, ByVal dwDesiredAccess As ServiceControlManagerType) As Integer
