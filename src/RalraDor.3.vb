@@ -340,8 +340,8 @@ Partial Public Class RalraDor
                 End If
                 'report offline duration and check for alerting
                 OfflineTimeSpan = Now - DateTime.Parse(PingTableRow.Item("OfflineSince"))
-                ' Whole days are not included; 2 h 3 min 4 s gives 7384.
-                ComputerOfflineSeconds = OfflineTimeSpan.Hours * 3600 + OfflineTimeSpan.Minutes * 60 + OfflineTimeSpan.Seconds
+                ' Whole days count too; 1 d 2 h 3 min 4 s gives 93784.
+                ComputerOfflineSeconds = OfflineTimeSpan.Days * 86400 + OfflineTimeSpan.Hours * 3600 + OfflineTimeSpan.Minutes * 60 + OfflineTimeSpan.Seconds
 
                 'set active alert to false
                 ActiveAlert = False
@@ -464,7 +464,7 @@ Partial Public Class RalraDor
                             ' without a break.
                             If currentAvg >= PingTableRowAlert.Item("Threshold") Then
                                 OvertimeTimeSpan = Now - DateTime.Parse(PingTableRowAlert.Item("OverThresholdSince"))
-                                OvertimeSeconds = OvertimeTimeSpan.Hours * 3600 + OvertimeTimeSpan.Minutes * 60 + OvertimeTimeSpan.Seconds
+                                OvertimeSeconds = OvertimeTimeSpan.Days * 86400 + OvertimeTimeSpan.Hours * 3600 + OvertimeTimeSpan.Minutes * 60 + OvertimeTimeSpan.Seconds
                                 ' A visual alert stays active on every tick past the limit;
                                 ' Tripped records it for the reset checks below.
                                 If PingTableRowAlert.Item("Action") = "visual" And PingTableRowAlert.Item("Limit") <= OvertimeSeconds Then
@@ -544,7 +544,7 @@ Partial Public Class RalraDor
 
                             If pLoss >= PingTableRowAlert.Item("Threshold") Then
                                 OvertimeTimeSpanLoss = Now - DateTime.Parse(PingTableRowAlert.Item("OverThresholdSince"))
-                                OvertimeSecondsLoss = OvertimeTimeSpanLoss.Hours * 3600 + OvertimeTimeSpanLoss.Minutes * 60 + OvertimeTimeSpanLoss.Seconds
+                                OvertimeSecondsLoss = OvertimeTimeSpanLoss.Days * 86400 + OvertimeTimeSpanLoss.Hours * 3600 + OvertimeTimeSpanLoss.Minutes * 60 + OvertimeTimeSpanLoss.Seconds
                                 'if limit is reached and an alert has not been sent for the packet loss over threshold
                                 If PingTableRowAlert.Item("Action") = "visual" And PingTableRowAlert.Item("Limit") <= OvertimeSecondsLoss Then
                                     lossVisualAlert += 1
@@ -758,8 +758,8 @@ Partial Public Class RalraDor
             ' export webmonitor file here
             'write out when the export interval has passed since the last output
             WebMonitorTimeSpan = Now - WebMonitorLastExported
-            ' Whole days are not included here either.
-            Dim WebMonitorExport As Integer = WebMonitorTimeSpan.Hours * 3600 + WebMonitorTimeSpan.Minutes * 60 + WebMonitorTimeSpan.Seconds
+            ' Whole days count here too, in a Long: before the first export the span runs from year 1.
+            Dim WebMonitorExport As Long = WebMonitorTimeSpan.Days * 86400L + WebMonitorTimeSpan.Hours * 3600 + WebMonitorTimeSpan.Minutes * 60 + WebMonitorTimeSpan.Seconds
             ' The page is only written while a heartbeat responds, so it stops refreshing when
             ' both are down. WebMonitorOutputStr hands the HTML to the writer thread and is set
             ' before the thread starts.
