@@ -161,6 +161,7 @@ Partial Public Class RalraDor
 
         Me.Timer1 = New System.Timers.Timer
         Me.Timer1.Interval = 30000 'miliseconds (60 seconds = 60000)
+        Me.Timer1.AutoReset = False 'one start-up run, however long it takes
         Me.Timer1.Enabled = True
     End Sub
 
@@ -214,8 +215,8 @@ Partial Public Class RalraDor
     End Sub
 
     ''' <summary>
-    ''' One-shot start-up handler: it upgrades machines.xml, runs init, then disables Timer1 so
-    ''' start-up is not repeated on later ticks.
+    ''' One-shot start-up handler: Timer1 does not reset itself, so a start-up that takes longer than
+    ''' its interval is not run again. It upgrades machines.xml, runs init, then disables Timer1.
     ''' </summary>
     Private Sub Timer1_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles Timer1.Elapsed
         Dim appEventLog As New EventLog
