@@ -229,8 +229,7 @@ Partial Public Class RalraDor
         appEventLog.Source = "RalraDor"
 
         ' Write an entry to the event log.
-        EventLog.WriteEntry("RalraDor Log", _
-                            "It is running", _
+        appEventLog.WriteEntry("It is running", _
                             EventLogEntryType.Information)
 
 
