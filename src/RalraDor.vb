@@ -535,7 +535,7 @@ Partial Public Class RalraDor
             myProcess.Start()
             Process.GetCurrentProcess().Kill()
         Catch e As Exception
-            System.Console.WriteLine(Err.GetException.Message)
+            OutputErr("UpdateInstall Subroutine Error: " & e.Message)
         End Try
     End Sub
 
