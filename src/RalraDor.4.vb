@@ -37,7 +37,7 @@ Partial Public Class RalraDor
                 Dim PingHistoryAverageArray(PingSamplesPerMSInterval) As Integer
                 Dim PingHistoryDeviationArray(PingSamplesPerMSInterval) As Integer
                 Dim PingMachineAverage As Integer = 1
-                Dim PingDeviationTotal As Integer = 1
+                Dim PingDeviationTotal As Integer = 0
                 Dim PingDeviationAverage As Integer = 1
 
                 ' This first pass only counts the rows for the selected name. The count is needed
