@@ -21,7 +21,8 @@ Partial Public Class RalraDor
             Try
                 'Record Row Array
                 OutputErr("DrawGraph Subroutine Graph is Required. Begin Graph Table Processing.")
-                PingTableRow = PingTable.Rows(currentRowIndex)
+                ' A row of its own: the shared PingTableRow is moved on by the ping timer and UpdateIPs.
+                Dim PingTableRow As DataRow = PingTable.Rows(currentRowIndex)
 
                 ' Starting at 1 keeps every division by PingMaxLatency away from zero, even when
                 ' no sample in the history is valid.
@@ -440,7 +441,9 @@ Partial Public Class RalraDor
         End Try
     End Sub
     Sub UpdateIPsSub()
-        ' Row 0 is skipped, as in DrawGraph.
+        ' Row 0 is skipped, as in DrawGraph. A row of its own, so the ping timer's shared
+        ' PingTableRow is not moved under it.
+        Dim PingTableRow As DataRow
         For i = 1 To PingTable.Rows.Count - 1
             PingTableRow = PingTable.Rows(i)
             If PingTableRow("IP") Is DBNull.Value Then
