@@ -256,6 +256,7 @@ Partial Public Class RalraDor
             'The Send failed
             MachineListRoundTrip(t) = 999999
         End Try
+        oPing.Dispose()
     End Sub
 
     'Draw Data Grid Module

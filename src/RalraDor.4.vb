@@ -186,6 +186,7 @@ Partial Public Class RalraDor
                                 gradientPen.EndCap = Drawing2D.LineCap.Round
                                 GraphGFX.DrawLine(gradientPen, start, en)
                                 gradientBrush.Dispose()
+                                gradientPen.Dispose()
 
                             Catch
                             End Try
@@ -232,6 +233,7 @@ Partial Public Class RalraDor
                                 End Try
                             End If
                         Next
+                        pn.Dispose()
                     End If
                     'line rendering. should always be second line on the graph
                     If GraphMachineMovingAverage = True Then
@@ -262,6 +264,7 @@ Partial Public Class RalraDor
                                 End Try
                             End If
                         Next
+                        pn.Dispose()
                     End If
 
                     'line rendering. should always be second line on the graph
@@ -293,6 +296,7 @@ Partial Public Class RalraDor
                                 End Try
                             End If
                         Next
+                        pn.Dispose()
                     End If
 
 
@@ -301,6 +305,7 @@ Partial Public Class RalraDor
                     Dim bmpGFX As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(WebMonitorBMP)
 
                     bmpGFX.DrawImage(GraphBMP, 0, 0, WebMonitorBMP.Width, WebMonitorBMP.Height)
+                    Dim LabelFont As New Font("Segoe UI", 8)
 
                     Dim GraphAlertCount As Integer = 0
                     Dim GraphAlertIndex As Integer = 0
@@ -342,7 +347,7 @@ Partial Public Class RalraDor
                                 bmpGFX.DrawLine(GraphColor, start, en)
                                 ' Labels sit 13 pixels above their line and 50 pixels in from the
                                 ' right edge.
-                                bmpGFX.DrawString(Str(AlertRowView("Threshold")) & "ms", New Font("Segoe UI", 8), GraphColor.Brush, WebMonitorBMP.Width - 50, (WebMonitorBMP.Height - ((WebMonitorBMP.Height / PingMaxLatency) * AlertRowView("Threshold"))) - 13)
+                                bmpGFX.DrawString(Str(AlertRowView("Threshold")) & "ms", LabelFont, GraphColor.Brush, WebMonitorBMP.Width - 50, (WebMonitorBMP.Height - ((WebMonitorBMP.Height / PingMaxLatency) * AlertRowView("Threshold"))) - 13)
                             End If
                         End If
                     Next
@@ -353,7 +358,7 @@ Partial Public Class RalraDor
                         start = New Point(0, WebMonitorBMP.Height - ((WebMonitorBMP.Height / PingMaxLatency) * PingMachineAverage)) 'subtract from graph height so the bottom of the picture is 0 instead of the tx,ty in the graph space
                         en = New Point(WebMonitorBMP.Width, WebMonitorBMP.Height - ((WebMonitorBMP.Height / PingMaxLatency) * PingMachineAverage))
                         bmpGFX.DrawLine(GraphColor, start, en)
-                        bmpGFX.DrawString("Avg" & Str(PingMachineAverage) & "ms", New Font("Segoe UI", 8), GraphColor.Brush, WebMonitorBMP.Width - 60, (WebMonitorBMP.Height - ((WebMonitorBMP.Height / PingMaxLatency) * PingMachineAverage) - 13))
+                        bmpGFX.DrawString("Avg" & Str(PingMachineAverage) & "ms", LabelFont, GraphColor.Brush, WebMonitorBMP.Width - 60, (WebMonitorBMP.Height - ((WebMonitorBMP.Height / PingMaxLatency) * PingMachineAverage) - 13))
                     End If
 
                     If GraphDeviationAverage And PingMaxLatency > PingDeviationAverage Then
@@ -362,15 +367,22 @@ Partial Public Class RalraDor
                         start = New Point(0, WebMonitorBMP.Height - ((WebMonitorBMP.Height / PingMaxLatency) * PingDeviationAverage)) 'subtract from graph height so the bottom of the picture is 0 instead of the tx,ty in the graph space
                         en = New Point(WebMonitorBMP.Width, WebMonitorBMP.Height - ((WebMonitorBMP.Height / PingMaxLatency) * PingDeviationAverage))
                         bmpGFX.DrawLine(GraphColor, start, en)
-                        bmpGFX.DrawString("DevAvg" & Str(PingDeviationAverage) & "ms", New Font("Segoe UI", 8), GraphColor.Brush, WebMonitorBMP.Width - 65, (WebMonitorBMP.Height - ((WebMonitorBMP.Height / PingMaxLatency) * PingDeviationAverage) - 13))
+                        bmpGFX.DrawString("DevAvg" & Str(PingDeviationAverage) & "ms", LabelFont, GraphColor.Brush, WebMonitorBMP.Width - 65, (WebMonitorBMP.Height - ((WebMonitorBMP.Height / PingMaxLatency) * PingDeviationAverage) - 13))
                     End If
 
                     'draw max latency in small lettering on the left of the graph
                     GraphColor.Color = GetColor("normaltext")
                     ' These labels give the range of the vertical scale: the maximum at the top
                     ' edge and 0ms at the bottom.
-                    bmpGFX.DrawString(Str(PingMaxLatency) & "ms", New Font("Segoe UI", 8), GraphColor.Brush, 0, 0)
-                    bmpGFX.DrawString("0ms", New Font("Segoe UI", 8), GraphColor.Brush, 0, WebMonitorBMP.Height - 13)
+                    bmpGFX.DrawString(Str(PingMaxLatency) & "ms", LabelFont, GraphColor.Brush, 0, 0)
+                    bmpGFX.DrawString("0ms", LabelFont, GraphColor.Brush, 0, WebMonitorBMP.Height - 13)
+                    LabelFont.Dispose()
+                    bmpGFX.Dispose()
+                    GraphGFX.Dispose()
+                    GraphBMP.Dispose()
+                    GraphColor.Dispose()
+                    OfflineColor.Dispose()
+                    bckgrndbrush.Dispose()
 
                 End If
             Catch ex As Exception
