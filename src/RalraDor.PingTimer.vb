@@ -399,8 +399,8 @@ Partial Public Class RalraDor
                                         ' Item 6 is filled from the subject template and item 7
                                         ' from the body template before the mail thread starts
                                         ' with its own copy, which later alerts cannot change.
-                                        SendMailInfo.Item(6) = ParseString(OfflineAlertEmailSubject, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, "", Str(PingTableRowAlert.Item("Threshold")) & " seconds", "")
-                                        SendMailInfo.Item(7) = ParseString(OfflineAlertEmailBody, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, "", Str(PingTableRowAlert.Item("Threshold")) & " seconds", "")
+                                        SendMailInfo.Item(6) = ParseString(OfflineAlertEmailSubject, CStr(PingTableRow.Item("Name")), MachineListAddress.Item(i), Now, "", Str(PingTableRowAlert.Item("Threshold")) & " seconds", "")
+                                        SendMailInfo.Item(7) = ParseString(OfflineAlertEmailBody, CStr(PingTableRow.Item("Name")), MachineListAddress.Item(i), Now, "", Str(PingTableRowAlert.Item("Threshold")) & " seconds", "")
                                         oOutputThread = New System.Threading.Thread(New ParameterizedThreadStart(AddressOf SendMail))
                                         Try
                                             With oOutputThread
@@ -428,8 +428,8 @@ Partial Public Class RalraDor
                                 If PingTableRowAlert.Item("Tripped") = True And PingTableRowAlert.Item("Action") = "email" Then
                                     If OnlineAlertEmail Then
                                         SetMailInfo(CStr(PingTableRowAlert.Item("EmailName")))
-                                        SendMailInfo.Item(6) = ParseString(OnlineAlertEmailSubject, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, "", "", "")
-                                        SendMailInfo.Item(7) = ParseString(OnlineAlertEmailBody, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, "", "", "")
+                                        SendMailInfo.Item(6) = ParseString(OnlineAlertEmailSubject, CStr(PingTableRow.Item("Name")), MachineListAddress.Item(i), Now, "", "", "")
+                                        SendMailInfo.Item(7) = ParseString(OnlineAlertEmailBody, CStr(PingTableRow.Item("Name")), MachineListAddress.Item(i), Now, "", "", "")
                                         oOutputThread = New System.Threading.Thread(New ParameterizedThreadStart(AddressOf SendMail))
                                         Try
                                             With oOutputThread
@@ -480,8 +480,8 @@ Partial Public Class RalraDor
                                 If PingTableRowAlert.Item("Tripped") = False And PingTableRowAlert.Item("Action") = "email" And PingTableRowAlert.Item("Limit") <= OvertimeSeconds Then
                                     If LatencyAlertEmail Then
                                         SetMailInfo(CStr(PingTableRowAlert.Item("EmailName")))
-                                        SendMailInfo.Item(6) = ParseString(LatencyAlertEmailSubject, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, Str(PingTableRowAlert.Item("Threshold")) & "ms", Str(PingTableRowAlert.Item("Limit")), "")
-                                        SendMailInfo.Item(7) = ParseString(LatencyAlertEmailBody, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, Str(PingTableRowAlert.Item("Threshold")) & "ms", Str(PingTableRowAlert.Item("Limit")), "")
+                                        SendMailInfo.Item(6) = ParseString(LatencyAlertEmailSubject, CStr(PingTableRow.Item("Name")), MachineListAddress.Item(i), Now, Str(PingTableRowAlert.Item("Threshold")) & "ms", Str(PingTableRowAlert.Item("Limit")), "")
+                                        SendMailInfo.Item(7) = ParseString(LatencyAlertEmailBody, CStr(PingTableRow.Item("Name")), MachineListAddress.Item(i), Now, Str(PingTableRowAlert.Item("Threshold")) & "ms", Str(PingTableRowAlert.Item("Limit")), "")
                                         oOutputThread = New System.Threading.Thread(New ParameterizedThreadStart(AddressOf SendMail))
                                         Try
                                             With oOutputThread
@@ -512,8 +512,8 @@ Partial Public Class RalraDor
                                 If PingTableRowAlert.Item("Tripped") = True And currentAvg <= PingTableRowAlert.Item("ResetThreshold") And PingTableRowAlert.Item("Action") = "email" Then
                                     If LatencyAlertOKEmail Then
                                         SetMailInfo(CStr(PingTableRowAlert.Item("EmailName")))
-                                        SendMailInfo.Item(6) = ParseString(LatencyAlertEmailResetSubject, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, Str(PingTableRowAlert.Item("ResetThreshold")) & "ms", "", "")
-                                        SendMailInfo.Item(7) = ParseString(LatencyAlertEmailResetBody, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, Str(PingTableRowAlert.Item("ResetThreshold")) & "ms", "", "")
+                                        SendMailInfo.Item(6) = ParseString(LatencyAlertEmailResetSubject, CStr(PingTableRow.Item("Name")), MachineListAddress.Item(i), Now, Str(PingTableRowAlert.Item("ResetThreshold")) & "ms", "", "")
+                                        SendMailInfo.Item(7) = ParseString(LatencyAlertEmailResetBody, CStr(PingTableRow.Item("Name")), MachineListAddress.Item(i), Now, Str(PingTableRowAlert.Item("ResetThreshold")) & "ms", "", "")
                                         oOutputThread = New System.Threading.Thread(New ParameterizedThreadStart(AddressOf SendMail))
                                         Try
                                             With oOutputThread
@@ -560,8 +560,8 @@ Partial Public Class RalraDor
                                 If PingTableRowAlert.Item("Tripped") = False And PingTableRowAlert.Item("Action") = "email" And PingTableRowAlert.Item("Limit") <= OvertimeSecondsLoss Then
                                     If LossAlertEmail Then
                                         SetMailInfo(CStr(PingTableRowAlert.Item("EmailName")))
-                                        SendMailInfo.Item(6) = ParseString(LossAlertEmailSubject, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, Str(PingTableRowAlert.Item("Threshold")) & "%", Str(PingTableRowAlert.Item("Limit")), Str(Math.Round(pLoss, 2)) & "%")
-                                        SendMailInfo.Item(7) = ParseString(LossAlertEmailBody, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, Str(PingTableRowAlert.Item("Threshold")) & "%", Str(PingTableRowAlert.Item("Limit")), Str(Math.Round(pLoss, 2)) & "%")
+                                        SendMailInfo.Item(6) = ParseString(LossAlertEmailSubject, CStr(PingTableRow.Item("Name")), MachineListAddress.Item(i), Now, Str(PingTableRowAlert.Item("Threshold")) & "%", Str(PingTableRowAlert.Item("Limit")), Str(Math.Round(pLoss, 2)) & "%")
+                                        SendMailInfo.Item(7) = ParseString(LossAlertEmailBody, CStr(PingTableRow.Item("Name")), MachineListAddress.Item(i), Now, Str(PingTableRowAlert.Item("Threshold")) & "%", Str(PingTableRowAlert.Item("Limit")), Str(Math.Round(pLoss, 2)) & "%")
                                         oOutputThread = New System.Threading.Thread(New ParameterizedThreadStart(AddressOf SendMail))
                                         Try
                                             With oOutputThread
@@ -595,8 +595,8 @@ Partial Public Class RalraDor
                                     If LossAlertOKEmail Then
                                         'send alert that loss over has gone below Loss limit
                                         SetMailInfo(CStr(PingTableRowAlert.Item("EmailName")))
-                                        SendMailInfo.Item(6) = ParseString(LossAlertEmailResetSubject, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, Str(PingTableRowAlert.Item("ResetThreshold")) & "%", "", Str(Math.Round(pLoss, 2)) & "%")
-                                        SendMailInfo.Item(7) = ParseString(LossAlertEmailResetBody, CStr(PingTableRow.Item("Name")), CStr(MachineListAddress.Item(i)), Now, Str(PingTableRowAlert.Item("ResetThreshold")) & "%", "", Str(Math.Round(pLoss, 2)) & "%")
+                                        SendMailInfo.Item(6) = ParseString(LossAlertEmailResetSubject, CStr(PingTableRow.Item("Name")), MachineListAddress.Item(i), Now, Str(PingTableRowAlert.Item("ResetThreshold")) & "%", "", Str(Math.Round(pLoss, 2)) & "%")
+                                        SendMailInfo.Item(7) = ParseString(LossAlertEmailResetBody, CStr(PingTableRow.Item("Name")), MachineListAddress.Item(i), Now, Str(PingTableRowAlert.Item("ResetThreshold")) & "%", "", Str(Math.Round(pLoss, 2)) & "%")
                                         oOutputThread = New System.Threading.Thread(New ParameterizedThreadStart(AddressOf SendMail))
                                         Try
                                             With oOutputThread

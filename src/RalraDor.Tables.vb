@@ -217,9 +217,7 @@ Partial Public Class RalraDor
     ''' </summary>
     Public Function Decrypt(ByVal CypherText As String)
         Dim Decoding As New System.Text.UTF8Encoding
-        Dim BudgetStringView As Byte() = System.Convert.FromBase64String(CypherText)
-        Dim BudgetString As String = Decoding.GetString(BudgetStringView)
-        Return BudgetString
+        Return Decoding.GetString(System.Convert.FromBase64String(CypherText))
     End Function
 
     'Ping Execution Module

@@ -151,8 +151,6 @@ Partial Public Class RalraDor
             ' the mail texts, it moves the mail settings into an email block and turns each
             ' client's thresholds into alert entries.
             If upgradeEmail Then
-                Dim encrypteddata As String = CStr("")
-
                 ' Create an instance of XmlReader and call Read method
                 'to read the file.
                 Using reader As XmlReader = XmlReader.Create(MachinesXMLpath)
@@ -165,29 +163,29 @@ Partial Public Class RalraDor
                         'encrypt the alert email texts
                         Select Case reader.Name
                             Case "offlineemailsubject"
-                                OfflineAlertEmailSubject = CStr(Encrypt(reader.ReadString()))
+                                OfflineAlertEmailSubject = Encrypt(reader.ReadString())
                             Case "offlineemailbody"
-                                OfflineAlertEmailBody = CStr(Encrypt(reader.ReadString()))
+                                OfflineAlertEmailBody = Encrypt(reader.ReadString())
                             Case "onlineemailsubject"
-                                OnlineAlertEmailSubject = CStr(Encrypt(reader.ReadString()))
+                                OnlineAlertEmailSubject = Encrypt(reader.ReadString())
                             Case "onlineemailbody"
-                                OnlineAlertEmailBody = CStr(Encrypt(reader.ReadString()))
+                                OnlineAlertEmailBody = Encrypt(reader.ReadString())
                             Case "latencyemailsubject"
-                                LatencyAlertEmailSubject = CStr(Encrypt(reader.ReadString()))
+                                LatencyAlertEmailSubject = Encrypt(reader.ReadString())
                             Case "latencyemailbody"
-                                LatencyAlertEmailBody = CStr(Encrypt(reader.ReadString()))
+                                LatencyAlertEmailBody = Encrypt(reader.ReadString())
                             Case "latencyokemailsubject"
-                                LatencyAlertEmailResetSubject = CStr(Encrypt(reader.ReadString()))
+                                LatencyAlertEmailResetSubject = Encrypt(reader.ReadString())
                             Case "latencyokemailbody"
-                                LatencyAlertEmailResetBody = CStr(Encrypt(reader.ReadString()))
+                                LatencyAlertEmailResetBody = Encrypt(reader.ReadString())
                             Case "lossemailsubject"
-                                LossAlertEmailSubject = CStr(Encrypt(reader.ReadString()))
+                                LossAlertEmailSubject = Encrypt(reader.ReadString())
                             Case "lossemailbody"
-                                LossAlertEmailBody = CStr(Encrypt(reader.ReadString()))
+                                LossAlertEmailBody = Encrypt(reader.ReadString())
                             Case "lossokemailsubject"
-                                LossAlertEmailResetSubject = CStr(Encrypt(reader.ReadString()))
+                                LossAlertEmailResetSubject = Encrypt(reader.ReadString())
                             Case "lossokemailbody"
-                                LossAlertEmailResetBody = CStr(Encrypt(reader.ReadString()))
+                                LossAlertEmailResetBody = Encrypt(reader.ReadString())
 
                         End Select
                     End While
@@ -577,7 +575,7 @@ Partial Public Class RalraDor
             webtabledropshortset = False
 
             'check to see if config params are set
-            Dim xmlsubdata As String = CStr("")
+            Dim xmlsubdata As String = ""
 
             ' Create an instance of XmlReader and call Read method
             'to read the file.

@@ -9,11 +9,9 @@ Partial Public Class RalraDor
     ''' does not always give back the original text.
     ''' </summary>
     Public Function Encrypt(ByVal PlainText As String)
-        Dim sPlainTextString As String = PlainText
         Dim oEncoding As New System.Text.ASCIIEncoding()
-        Dim bArrayPlainText As Byte() = oEncoding.GetBytes(sPlainTextString)
-        Dim sBase64EncryptedString As String = Convert.ToBase64String(bArrayPlainText, 0, bArrayPlainText.Length)
-        Return sBase64EncryptedString
+        Dim bArrayPlainText As Byte() = oEncoding.GetBytes(PlainText)
+        Return Convert.ToBase64String(bArrayPlainText, 0, bArrayPlainText.Length)
     End Function
 
     ''' <summary>
