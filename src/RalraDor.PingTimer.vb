@@ -32,11 +32,11 @@ Partial Public Class RalraDor
             Dim updateCheckTimeRemaining As TimeSpan
             Dim uptimeSpan As TimeSpan
             Dim currentAvg As Integer
-            Dim pLatencyCount As Integer
+            Dim pLatencyTotal As Integer
             Dim actualReply As Integer
             Dim pLoss As Double
-            Dim actualPing As Integer
-            Dim pPingLostCount As Integer
+            Dim actualLost As Integer
+            Dim pSampleCount As Integer
             Dim currentMax As Integer
             Dim currentMin As Integer
             Dim lastAvgRowIndex As Integer
@@ -260,13 +260,13 @@ Partial Public Class RalraDor
                 PingTableRow = PingTable.Rows.Item(i)
                 'initialize local average, min, max, sent, lost counters
                 currentAvg = 0 'local average
-                pLatencyCount = 0 'sum of replies used for average
+                pLatencyTotal = 0 'sum of the reply latencies used for average
                 actualReply = 0 'total replies used for average
                 currentMin = 999999 'local minumum
                 currentMax = 0 'local maximum
                 pLoss = 0
-                actualPing = 0 'total lost pings
-                pPingLostCount = 0 'total samples
+                actualLost = 0 'total lost pings
+                pSampleCount = 0 'total samples
                 'in deviation mode report the difference from the deviation average
                 If deviationMode And MachineListRoundTrip.Item(i) <> 999999 And _
                 PingTableRow.Item("Name") <> "Primary Heartbeat" And PingTableRow.Item("Name") <> "Secondary Heartbeat" And PingTableRow.Item("DeviationExclude") = False Then
@@ -294,10 +294,10 @@ Partial Public Class RalraDor
                     'count for equations for average, min and max, sent, lost, etc..
                     For Each avgRow As DataRow In AvgTable.Rows
                         If avgRow.Item("Name") = PingTableRow.Item("Name") Then
-                            pPingLostCount += 1
+                            pSampleCount += 1
                             If avgRow.Item("Curr") <> 999999 Then
                                 actualReply += 1
-                                pLatencyCount += avgRow.Item("Curr")
+                                pLatencyTotal += avgRow.Item("Curr")
                                 If avgRow.Item("Curr") < currentMin Then
                                     currentMin = avgRow.Item("Curr")
                                 End If
@@ -305,13 +305,13 @@ Partial Public Class RalraDor
                                     currentMax = avgRow.Item("Curr")
                                 End If
                             Else
-                                actualPing += 1
+                                actualLost += 1
                             End If
                         End If
                     Next
                     'calculate average
                     If actualReply > 0 Then
-                        currentAvg = Math.Round(pLatencyCount / actualReply, 0)
+                        currentAvg = Math.Round(pLatencyTotal / actualReply, 0)
                     Else
                         ' 999999 carries "no reply" forward as the average when the window holds
                         ' no reply; currentMin then also stays at 999999.
@@ -320,14 +320,14 @@ Partial Public Class RalraDor
                     ' The average is also written onto the newest sample row.
                     AvgTableRow.Item("Avg") = currentAvg
                     'Calculate percent loss
-                    If actualPing > 0 Then
-                        pLoss = ((actualPing / pPingLostCount) * 100)
+                    If actualLost > 0 Then
+                        pLoss = ((actualLost / pSampleCount) * 100)
                     Else
                         pLoss = 0
                     End If
                     'Copy variables to web table row for reporting
-                    PingTableRow.Item("Sent") = Str(actualReply + actualPing)
-                    PingTableRow.Item("Reply") = Str(actualReply + actualPing - actualPing)
+                    PingTableRow.Item("Sent") = Str(actualReply + actualLost)
+                    PingTableRow.Item("Reply") = Str(actualReply)
                     PingTableRow.Item("Curr") = Str(pLatency) & "ms"
                     PingTableRow.Item("Avg") = Str(currentAvg) & "ms"
                     PingTableRow.Item("Min") = Str(currentMin) & "ms"
