@@ -29,7 +29,6 @@ Partial Public Class RalraDor
             ' This header row always occupies index 0, so device rows start at index 1. The ping
             ' arrays and the thread numbering below rely on that offset.
             PingTableRow = PingTable.NewRow
-            PingTableRow.Item("Name") = "Name"
             PingTableRow("Name") = "Name"
             PingTableRow("Address") = "Address"
             PingTableRow("IP") = "IP"
@@ -236,8 +235,7 @@ Partial Public Class RalraDor
             ' Send blocks until it gets a reply or times out. Each device runs on its own thread,
             ' so a slow device does not delay the others.
             oPingReply = oPing.Send(MachineListAddress(t))
-            ' Status 0 is IPStatus.Success. The string "0" is converted before it is compared.
-            If oPingReply.Status = "0" Then
+            If oPingReply.Status = IPStatus.Success Then
                 ' RoundtripTime is a Long. Capping it at 999999 keeps it in Integer range, and a
                 ' reply that slow reads the same as offline.
                 If oPingReply.RoundtripTime > 999999 Then
