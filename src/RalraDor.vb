@@ -54,7 +54,7 @@ Partial Public Class RalraDor
     Public TotalPings As Long = 0
     Public TotalUptime As DateTime = Now()
     Private deviationMode As Boolean = False
-    Private HeartbeatDownLogged As Object = False
+    Private HeartbeatDownLogged As Boolean = False
     Public PingTable As New DataTable("PingTable")
     Public NameCol As New DataColumn("Name")
     Public AddressCol As New DataColumn("Address")
@@ -77,7 +77,7 @@ Partial Public Class RalraDor
     Dim AvgAvgCol As New DataColumn("Avg")
     Dim AvgDeviationCol As New DataColumn("AvgDeviation")
     Dim AvgTableRow As DataRow
-    Public ColorTable As New DataTable("AvgTable")
+    Public ColorTable As New DataTable("ColorTable")
     Public ColorNameCol As New DataColumn("Name")
     Public ColorRedCol As New DataColumn("Red")
     Public ColorGreenCol As New DataColumn("Green")
