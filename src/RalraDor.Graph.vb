@@ -10,9 +10,6 @@ Imports System.Drawing
 Partial Public Class RalraDor
     Inherits System.ServiceProcess.ServiceBase
 
-#Region "Graph Settings"
-#End Region
-
     Private Sub DrawGraph()
         'only execute subroutine if ping data table has data
         OutputErr("DrawGraph Subroutine Begin")
@@ -468,11 +465,9 @@ Partial Public Class RalraDor
 
     Public Function GetIPfromHostname(ByVal input As String) As String
         Try
-            Dim IPAddress As String = ""
             ' Only the first entry of the address list is kept. Any failure, including an empty
             ' list, returns "Unknown".
-            IPAddress = Dns.GetHostByName(input).AddressList(0).ToString
-            GetIPfromHostname = IPAddress
+            GetIPfromHostname = Dns.GetHostByName(input).AddressList(0).ToString
         Catch ex As Exception
             GetIPfromHostname = "Unknown"
         End Try
