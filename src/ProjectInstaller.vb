@@ -116,7 +116,6 @@ Public Class ProjectInstaller
             udtFailureActions.dwResetPeriod = 600
             udtFailureActions.lpRebootMsg = "Service failed to start! Rebooting..."
             udtFailureActions.lpCommand = "SomeCommand.exe Param1 Param2"
-            ' The count must match the three entries copied at the AllocHGlobal step.
             udtFailureActions.cActions = aActions.Length
 
 
@@ -132,10 +131,9 @@ Public Class ProjectInstaller
             aActions(2).Delay = 20000
             aActions(2).SCActionType = SC_ACTION_TYPE.SC_ACTION_RESTART
 
-            ' The failure-actions struct needs a pointer to unmanaged memory. The size times 3
-            ' must match aActions.
-            pActions = Marshal.AllocHGlobal(Marshal.SizeOf(New SC_ACTION) * 3)
-            CopyMemory(pActions, aActions, Marshal.SizeOf(New SC_ACTION) * 3)
+            ' The failure-actions struct needs a pointer to unmanaged memory.
+            pActions = Marshal.AllocHGlobal(Marshal.SizeOf(New SC_ACTION) * aActions.Length)
+            CopyMemory(pActions, aActions, Marshal.SizeOf(New SC_ACTION) * aActions.Length)
             udtFailureActions.lpsaActions = pActions
 
             bSuccess = ChangeServiceConfig2(hService, InfoLevel.SERVICE_CONFIG_FAILURE_ACTIONS, udtFailureActions)
